@@ -2,7 +2,7 @@
  * Loads a program file from a fixed relative path and walks its references depth-first with a
  * stack, recording each reached library once as a name plus nesting level in a flat list. The XML
  * writer rebuilds nesting from that flat list by comparing each entry's level with the next one's.
- * The text option prints fixed sample entries, indented two spaces per level. Both outputs depend
+ * The text option prints the same list, indented two spaces per level. Both outputs depend
  * on the list being in depth-first order, where an entry's children follow it directly at its
  * level plus one.
  */
@@ -147,7 +147,7 @@ namespace AssemblyRefs
 		
 		static private void DisplayReferencedAssembliesAsText(string targetAssemblyPath)
 		{
-			ArrayList refAssemblyInfo = StoreAssemblyReferenceInfo2();
+			ArrayList refAssemblyInfo = StoreAssemblyReferenceInfo(targetAssemblyPath);
 
 			for (int i = 0; i < refAssemblyInfo.Count; i++) 
 			{
