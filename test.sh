@@ -3,4 +3,6 @@
 set -e
 cd "$(dirname "$0")"
 dotnet build Enterprise.slnx
+./host.sh start
+trap './host.sh stop' EXIT
 dotnet test Enterprise.slnx --no-build
