@@ -144,8 +144,8 @@ Public Class SPSLibraryDeliveryUIProvider
     Private m_libraryName As String = Nothing
     Private m_fileName As String = Nothing
     ''' <summary>
-    ''' Init preselects the dropdown from this value; the UserData setter selects the dropdown
-    ''' item directly instead of changing it.
+    ''' Init preselects the dropdown from this value; the UserData setter copies it and also
+    ''' selects the dropdown item directly, for when Init has already run.
     ''' </summary>
     Private m_timeStamp As SubscriptionData.TimeStampType = SubscriptionData.TimeStampType.None
 
@@ -258,6 +258,7 @@ Public Class SPSLibraryDeliveryUIProvider
             m_siteUrl = data.siteUrl
             m_libraryName = data.libraryName
             m_fileName = data.fileName
+            m_timeStamp = data.timeStamp
 
             m_siteUrlTextBox.Text = data.siteUrl
             m_libraryNameTextBox.Text = data.libraryName
