@@ -5,4 +5,4 @@ cd "$(dirname "$0")"
 dotnet build Enterprise.slnx
 ./host.sh start
 trap './host.sh stop' EXIT
-dotnet test Enterprise.slnx --no-build
+xvfb-run -a dotnet test Enterprise.slnx --no-build

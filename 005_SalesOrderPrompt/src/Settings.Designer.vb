@@ -68,6 +68,24 @@ Partial Friend NotInheritable Class MySettings
             Return CType(Me("ProposalLetter"),String)
         End Get
     End Property
+    
+    <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+     Global.System.Configuration.DefaultSettingValueAttribute("c:\SOP\XSL\PersonalLetter.xsl")>  _
+    Public ReadOnly Property PersonalLetter() As String
+        Get
+            Return CType(Me("PersonalLetter"),String)
+        End Get
+    End Property
+    
+    <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+     Global.System.Configuration.DefaultSettingValueAttribute("c:\SOP\XSL\PremiereLetter.xsl")>  _
+    Public ReadOnly Property PremiereLetter() As String
+        Get
+            Return CType(Me("PremiereLetter"),String)
+        End Get
+    End Property
 End Class
 
 Namespace My

@@ -19,6 +19,13 @@ Partial Public NotInheritable Class ThisApplication
 
     <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Never), _
      System.Diagnostics.DebuggerNonUserCodeAttribute()> _
+    Public Sub New(ByVal RuntimeCallback As Microsoft.VisualStudio.Tools.Applications.Runtime.IRuntimeServiceProvider)
+        MyBase.New(RuntimeCallback)
+        Me.RuntimeCallback = RuntimeCallback
+    End Sub
+
+    <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Never), _
+     System.Diagnostics.DebuggerNonUserCodeAttribute()> _
     Public Sub Initialize() Implements Microsoft.VisualStudio.Tools.Applications.Runtime.IStartup.Initialize
 
         HostItemHost = CType(RuntimeCallback.GetService(GetType(Microsoft.VisualStudio.Tools.Applications.Runtime.IHostItemProvider)), Microsoft.VisualStudio.Tools.Applications.Runtime.IHostItemProvider)

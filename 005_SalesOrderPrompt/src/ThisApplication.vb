@@ -52,6 +52,10 @@ Partial Public NotInheritable Class ThisApplication
     ''' later, which relies on the order click, then search, then search-complete.
     ''' </summary>
     Private _attachmentPath As String
+    ''' <summary>
+    ''' The setting that names the letter stylesheet of the button clicked last, taken from its Tag.
+    ''' </summary>
+    Private _letterSetting As String
 
     ''' <summary>
     ''' The single item selected when SelectionChange last enabled the buttons. The click handler
@@ -158,6 +162,7 @@ Partial Public NotInheritable Class ThisApplication
         Temporary:=True)
 
         _createLetter1.Caption = "Create Basic Letter"
+        _createLetter1.Tag = "ProposalLetter"
         _createLetter1.Visible = True
         _createLetter1.Enabled = False
 
@@ -168,10 +173,12 @@ Partial Public NotInheritable Class ThisApplication
         Temporary:=True)
 
         _createLetter2.Caption = "Create Personal Letter"
+        _createLetter2.Tag = "PersonalLetter"
         _createLetter2.Visible = True
         _createLetter2.Enabled = False
 
         _createLetter3.Caption = "Create Premiere Letter"
+        _createLetter3.Tag = "PremiereLetter"
         _createLetter3.Visible = True
         _createLetter3.Enabled = False
         ' The popup stays disabled until FolderSwitch sees the SalesOrderPrompt folder.
@@ -186,8 +193,8 @@ Partial Public NotInheritable Class ThisApplication
     ''' <summary>
     ''' Fetches the chosen contact and turns the attachment into plain XML with the ExcelExport
     ''' stylesheet. It then adds the salesAgent node from CurrentUser.xml and a customer node built
-    ''' from the contact, and applies the ProposalLetter stylesheet to write the letter into
-    ''' DocStore.
+    ''' from the contact, and applies the letter stylesheet of the clicked button to write the
+    ''' letter into DocStore.
     ''' </summary>
     Private Sub ProcessXMLAttachment()
         Try
@@ -217,8 +224,8 @@ Partial Public NotInheritable Class ThisApplication
 
             'Implement the transformer to alter the Attachment XML
             Dim xmlupdate As New XmlDocument
-            ' This one transform object is loaded twice: first with ExcelExport, later with
-            ' ProposalLetter, and the second Load replaces the first stylesheet.
+            ' This one transform object is loaded twice: first with ExcelExport, later with the
+            ' letter stylesheet, and the second Load replaces the first stylesheet.
             Dim xslt As New XslCompiledTransform
 
             'Set up the transformation, conver the ExcelExport.xml
@@ -271,7 +278,7 @@ Partial Public NotInheritable Class ThisApplication
             el.PrependChild(custNode)
 
             'Transform the XML data in salesAgent
-            xslt.Load(My.Settings("ProposalLetter").ToString)
+            xslt.Load(My.Settings(_letterSetting).ToString)
             ' The name is the search term, an underscore and today's date as yyyyMMdd, so a term
             ' Contoso gives Contoso_ followed by eight digits. A Nothing encoding makes
             ' XmlTextWriter write UTF-8.
@@ -319,6 +326,7 @@ Partial Public NotInheritable Class ThisApplication
     ''' and starts the search. The letter itself is produced later from AdvancedSearchComplete.
     ''' </summary>
     Private Sub _createLetter1_Click(ByVal Ctrl As Microsoft.Office.Core.CommandBarButton, ByRef CancelDefault As Boolean) Handles _createLetter1.Click
+        _letterSetting = Ctrl.Tag
         Try
             If _mailTarget.Attachments.Count = 0 Then
                 MessageBox.Show("E-mail message has no attachment to process")
@@ -378,10 +386,12 @@ Partial Public NotInheritable Class ThisApplication
 
 
     Private Sub _createLetter2_Click(ByVal Ctrl As Microsoft.Office.Core.CommandBarButton, ByRef CancelDefault As Boolean) Handles _createLetter2.Click
+        _createLetter1_Click(Ctrl, CancelDefault)
 
     End Sub
 
     Private Sub _createLetter3_Click(ByVal Ctrl As Microsoft.Office.Core.CommandBarButton, ByRef CancelDefault As Boolean) Handles _createLetter3.Click
+        _createLetter1_Click(Ctrl, CancelDefault)
 
     End Sub
 
