@@ -215,13 +215,7 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class Selection
-        Inherits List(Of Object)
-
-        Default Public Overloads ReadOnly Property Item(ByVal Index As Integer) As Object
-            Get
-                Return MyBase.Item(Index - 1)
-            End Get
-        End Property
+        Inherits Results
     End Class
 
     Public Class Explorers
