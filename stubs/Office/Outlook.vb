@@ -74,7 +74,7 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class MAPIFolder
-        Private ReadOnly _session As [NameSpace]
+        Friend ReadOnly Property Session As [NameSpace]
         Public ReadOnly Property Name As String
         Public ReadOnly Property FullFolderPath As String
         Public ReadOnly Property EntryID As String
@@ -82,17 +82,11 @@ Namespace Microsoft.Office.Interop.Outlook
         Public ReadOnly Property Items As New Items(Me)
 
         Friend Sub New(ByVal session As [NameSpace], ByVal parentPath As String, ByVal name As String)
-            _session = session
+            Me.Session = session
             Me.Name = name
             FullFolderPath = parentPath & "\" & name
             EntryID = session.Register(Me)
         End Sub
-
-        Friend ReadOnly Property Session As [NameSpace]
-            Get
-                Return _session
-            End Get
-        End Property
     End Class
 
     Public Class Folders
