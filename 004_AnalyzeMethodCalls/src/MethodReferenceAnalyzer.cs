@@ -22,9 +22,9 @@ namespace AnalyzeMethodCalls {
 					foreach (Reflector.CodeModel.ITypeDeclaration type in module.Types) {
 						foreach (Reflector.CodeModel.IMethodDeclaration method in type.Methods) {
 							Console.WriteLine("Method: " + method);
-							// Methods not implementing IMethodBody print only their name.
-							if (method is Reflector.CodeModel.IMethodBody) {
-								foreach (Reflector.CodeModel.IInstruction instruction in ((Reflector.CodeModel.IMethodBody)method).Instructions) {
+							// Methods whose Body is not an IMethodBody print only their name.
+							if (method.Body is Reflector.CodeModel.IMethodBody) {
+								foreach (Reflector.CodeModel.IInstruction instruction in ((Reflector.CodeModel.IMethodBody)method.Body).Instructions) {
 									Console.WriteLine(instruction);
 								}
 							}

@@ -64,22 +64,24 @@ namespace Reflector
 		public TypeDeclaration(TypeDefinition type) { this.type = type; }
 		public IEnumerable<IMethodDeclaration> Methods
 		{
-			get { return type.Methods.Select(m => m.HasBody ? new MethodBodyDeclaration(m) : new MethodDeclaration(m)); }
+			get { return type.Methods.Select(m => (IMethodDeclaration)new MethodDeclaration(m)); }
 		}
 	}
 
 	class MethodDeclaration : IMethodDeclaration
 	{
-		protected readonly MethodDefinition Method;
-		public MethodDeclaration(MethodDefinition method) { Method = method; }
-		public override string ToString() { return Method.FullName; }
+		private readonly MethodDefinition method;
+		public MethodDeclaration(MethodDefinition method) { this.method = method; }
+		// Null where the method has no body, as an abstract method.
+		public object Body { get { return method.HasBody ? new MethodBody(method.Body) : null; } }
+		public override string ToString() { return method.FullName; }
 	}
 
-	// A method with a body also gives its instructions.
-	class MethodBodyDeclaration : MethodDeclaration, IMethodBody
+	class MethodBody : IMethodBody
 	{
-		public MethodBodyDeclaration(MethodDefinition method) : base(method) { }
-		public IEnumerable<IInstruction> Instructions { get { return Method.Body.Instructions.Select(i => (IInstruction)new CodeInstruction(i)); } }
+		private readonly Mono.Cecil.Cil.MethodBody body;
+		public MethodBody(Mono.Cecil.Cil.MethodBody body) { this.body = body; }
+		public IEnumerable<IInstruction> Instructions { get { return body.Instructions.Select(i => (IInstruction)new CodeInstruction(i)); } }
 	}
 
 	class CodeInstruction : IInstruction
@@ -101,7 +103,7 @@ namespace Reflector.CodeModel
 	public interface IAssembly { IEnumerable<IModule> Modules { get; } }
 	public interface IModule { IEnumerable<ITypeDeclaration> Types { get; } }
 	public interface ITypeDeclaration { IEnumerable<IMethodDeclaration> Methods { get; } }
-	public interface IMethodDeclaration { }
+	public interface IMethodDeclaration { object Body { get; } }
 	public interface IMethodBody { IEnumerable<IInstruction> Instructions { get; } }
 	public interface IInstruction { }
 }
