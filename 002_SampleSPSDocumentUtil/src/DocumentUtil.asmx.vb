@@ -93,6 +93,7 @@ Public Class DocumentUtil
             Dim spFolder As SPFolder = spWeb.GetFolder(info.Folder)
 
             spFile = spFolder.Files.Add(info.FileName, spFileContents, True)
+            reader.Close()
 
         Catch ex As Exception
             If reader IsNot Nothing Then reader.Close()
