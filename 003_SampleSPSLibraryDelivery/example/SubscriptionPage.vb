@@ -18,6 +18,7 @@ Public Class SubscriptionPage
     Private ReadOnly _control As New SPSLibraryDeliveryUIProvider
 
     Private Sub Page_Init(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Init
+        _provider.SetConfiguration(Configuration.ConfigurationManager.AppSettings("DeliveryConfiguration"))
         If s_subscription IsNot Nothing Then _control.UserData = s_subscription
         SubscriptionHolder.Controls.Add(_control)
     End Sub

@@ -561,6 +561,11 @@ Public Class SPSLibraryDeliveryProvider
     Private m_settings() As Setting = Nothing
     Private m_isPrivilegedUser As Boolean = False
     Private m_reportServerInfo As IDeliveryReportServerInformation = Nothing
+    ''' <summary>
+    ''' The scheme, host and port of each site in the extension's configuration; only these
+    ''' sites receive reports and, with them, the report server's credentials.
+    ''' </summary>
+    Private m_siteUrls As New ArrayList
 
     'This is the path to the webservice
     Friend Const WEBSERVICEREF As String = "/_vti_bin/DocumentUtil.asmx"
@@ -709,15 +714,17 @@ Public Class SPSLibraryDeliveryProvider
                             setting.Error = "Site URL is required."
                         End If
                         ' A later check overwrites Error, so only the message from the last
-                        ' failing check for this setting survives. The regex test runs even
-                        ' when the required check has already failed.
-                        If Not IsValidUrl(setting.Value) Then
+                        ' failing check for this setting survives. The URL checks run even when
+                        ' the required check has already failed, unless there is no value.
+                        If setting.Value IsNot Nothing AndAlso Not IsValidUrl(setting.Value) Then
                             setting.Error = String.Format("Site Url {0} is not well formed", setting.Value)
+                        ElseIf setting.Value IsNot Nothing AndAlso Not IsConfiguredSite(setting.Value) Then
+                            setting.Error = String.Format("Site Url {0} is not a configured site", setting.Value)
                         End If
                         ' TrimEnd removes every trailing slash, so "…/team//" becomes
                         ' "…/team", and appending WEBSERVICEREF, which starts with "/", leaves
                         ' exactly one slash in the service URL.
-                        If setting.Value.EndsWith("/") Then
+                        If setting.Value IsNot Nothing AndAlso setting.Value.EndsWith("/") Then
                             setting.Value = setting.Value.TrimEnd("/"c)
                         End If
                     Case SubscriptionData.LIBRARYNAMESETTING
@@ -749,7 +756,16 @@ Public Class SPSLibraryDeliveryProvider
         End Get
     End Property
 
+    ''' <summary>
+    ''' The configuration names each site that may receive reports in a SiteUrl element, for
+    ''' example &lt;SiteUrl&gt;http://team.contoso.com&lt;/SiteUrl&gt;.
+    ''' </summary>
     Public Sub SetConfiguration(ByVal configuration As String) Implements IDeliveryExtension.SetConfiguration
+        Dim doc As New System.Xml.XmlDocument
+        doc.LoadXml("<Configuration>" & configuration & "</Configuration>")
+        For Each site As System.Xml.XmlNode In doc.SelectNodes("Configuration/SiteUrl")
+            m_siteUrls.Add(New Uri(site.InnerText.Trim()).GetLeftPart(UriPartial.Authority))
+        Next
     End Sub
 
 #End Region
@@ -766,6 +782,10 @@ Public Class SPSLibraryDeliveryProvider
 
         'only send a valid report
         If render(0).Data.Length > 0 Then
+            ' The credentials below go with the upload, so it goes to a configured site alone.
+            If Not IsConfiguredSite(data.siteUrl) Then
+                Throw New ArgumentException(String.Format("Site Url {0} is not a configured site", data.siteUrl))
+            End If
             ' A new proxy is created for each delivery, and its endpoint is the stored site
             ' URL plus the service path, for example ".../team" +
             ' "/_vti_bin/DocumentUtil.asmx".
@@ -813,6 +833,12 @@ Public Class SPSLibraryDeliveryProvider
         ' URL occurs anywhere inside the value.
         Return r.Match(value).Success
 
+    End Function
+
+    'Verify that the site is one of the configured sites
+    Private Function IsConfiguredSite(ByVal siteUrl As String) As Boolean
+        Dim site As Uri = Nothing
+        Return Uri.TryCreate(siteUrl, UriKind.Absolute, site) AndAlso m_siteUrls.Contains(site.GetLeftPart(UriPartial.Authority))
     End Function
 
     'Create the base URL (scheme, host and port) used as the addressing destination of the web service

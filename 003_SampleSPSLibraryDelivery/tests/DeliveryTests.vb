@@ -13,11 +13,17 @@ Public Class DeliveryTests
                 New Setting With {.Name = "FileName", .Value = fileName}, New Setting With {.Name = "TimeStamp", .Value = timeStamp}}
     End Function
 
-    Private Shared Function Deliver(ByVal library As String, ByVal timeStamp As String, ByVal report As Byte(), ByRef notification As Notification) As Boolean
+    ' The extension as the report server configures it: the host's site, or the sites given.
+    Private Shared Function Provider(Optional ByVal configuration As String = "<SiteUrl>http://127.0.0.1:8081</SiteUrl>") As SPSLibraryDeliveryProvider
+        Provider = New SPSLibraryDeliveryProvider()
+        Provider.SetConfiguration(configuration)
+    End Function
+
+    Private Shared Function Deliver(ByVal library As String, ByVal timeStamp As String, ByVal report As Byte(), ByRef notification As Notification, Optional ByVal configuration As String = "<SiteUrl>http://127.0.0.1:8081</SiteUrl>") As Boolean
         Dim reportFile As String = Path.GetTempFileName()
         File.WriteAllBytes(reportFile, report)
         notification = New Notification With {.UserData = Settings("http://127.0.0.1:8081", library, "Sales", timeStamp), .Report = New Report(reportFile)}
-        Return New SPSLibraryDeliveryProvider().Deliver(notification)
+        Return Provider(configuration).Deliver(notification)
     End Function
 
     <Fact>
@@ -28,10 +34,10 @@ Public Class DeliveryTests
 
     <Fact>
     Public Sub ValidationFlagsEachBadSettingAndTrimsAGoodUrl()
-        Dim provider As New SPSLibraryDeliveryProvider()
-        Dim bad As Setting() = provider.ValidateUserData(Settings("not a url", "", "", "None").Concat({New Setting With {.Name = "Color", .Value = "red"}}).ToArray())
+        Dim bad As Setting() = Provider().ValidateUserData(Settings("not a url", "", "", "None").Concat({New Setting With {.Name = "Color", .Value = "red"}}).ToArray())
         Assert.Equal({"Site Url not a url is not well formed", "Document Library name is required", "File name is required", Nothing, "Unknown setting Color"}, bad.Select(Function(s) s.Error))
-        Dim good As Setting() = provider.ValidateUserData(Settings("http://127.0.0.1:8081/team//", "Shared Documents", "Sales", "DateOnly"))
+        Assert.Equal("Site Url http://127.0.0.2:8081 is not a configured site", Provider().ValidateUserData(Settings("http://127.0.0.2:8081", "Shared Documents", "Sales", "None"))(0).Error)
+        Dim good As Setting() = Provider().ValidateUserData(Settings("http://127.0.0.1:8081/team//", "Shared Documents", "Sales", "DateOnly"))
         Assert.All(good, Sub(s) Assert.Null(s.Error))
         Assert.Equal("http://127.0.0.1:8081/team", good(0).Value)
     End Sub
@@ -48,10 +54,14 @@ Public Class DeliveryTests
     End Sub
 
     <Fact>
-    Public Sub DeliverToAMissingLibrarySavesTheError()
+    Public Sub DeliverToAMissingLibraryOrAnUnconfiguredSiteSavesTheErrorAndStoresNothing()
         Dim notification As Notification = Nothing
         Assert.True(Deliver("Missing Library", "None", {1}, notification))
         Assert.StartsWith("Error: ", notification.SavedStatus)
+        File.Delete(Path.Combine(Library, "Sales.pdf"))
+        Assert.True(Deliver("Shared Documents", "None", {1}, notification, "<SiteUrl>http://reports.example.com</SiteUrl>"))
+        Assert.Equal("Error: Site Url http://127.0.0.1:8081 is not a configured site", notification.SavedStatus)
+        Assert.False(File.Exists(Path.Combine(Library, "Sales.pdf")))
     End Sub
 
     <Fact>
