@@ -1,8 +1,9 @@
 ' The example's Outlook and VSTO loader: builds a mail store, loads the add-in in its own
 ' AppDomain with SalesOrderPrompt.dll.config, starts it, plays a user's steps and shuts it down.
 ' Arguments: an order file ("-" for a mail without attachment), a contacts file (a contact a line:
-' full name, company, job title, street, city, state, postal code, tab-separated) and the caption
-' of the button to click (default "Create Basic Letter").
+' full name, company, job title, street, city, state, postal code, tab-separated), the caption
+' of the button to click (default "Create Basic Letter") and the name of the Inbox folder that
+' holds the mail (default "SalesOrderPrompt").
 Imports Microsoft.Office.Core
 Imports Microsoft.Office.Interop.Outlook
 Imports Microsoft.VisualStudio.Tools.Applications.Runtime
@@ -23,7 +24,7 @@ Module Host
 
         Dim outlook As New Application()
         Dim inbox As MAPIFolder = outlook.Session.GetDefaultFolder(OlDefaultFolders.olFolderInbox)
-        Dim orders As MAPIFolder = inbox.Folders.Add("SalesOrderPrompt")
+        Dim orders As MAPIFolder = inbox.Folders.Add(If(args.Length > 3, args(3), "SalesOrderPrompt"))
         Dim mail As New MailItem()
         If args(0) <> "-" Then mail.Attachments.Add(Path.GetFullPath(args(0)))
         orders.Items.Add(mail)
@@ -45,7 +46,7 @@ Module Host
         explorer.CurrentFolder = inbox
         PrintMenu("Inbox opened", explorer)
         explorer.CurrentFolder = orders
-        PrintMenu("SalesOrderPrompt opened", explorer)
+        PrintMenu(orders.Name & " opened", explorer)
         explorer.AddToSelection(mail)
         PrintMenu("Mail selected", explorer)
 

@@ -89,21 +89,23 @@ Partial Public NotInheritable Class ThisApplication
             _results = SearchObject.Results
             If (_results.Count > 0) Then
                 Dim c As ContactItem
-                ' Outlook collections are 1-based, so the loop runs from 1 to Count and array slot
-                ' i-1 mirrors result index i; for example, three contact results fill contacts(0)
-                ' to contacts(2).
+                ' Outlook collections are 1-based, so the loop runs from 1 to Count; each contact
+                ' takes the next array slot, so three contacts fill contacts(0) to contacts(2)
+                ' whatever other items lie between them.
                 For i As Integer = 1 To _results.Count
                     ' Only contact items are copied; other item classes in the results are passed
                     ' over.
                     If _results(i).Class = Outlook.OlObjectClass.olContact Then
                         c = _results(i)
                         'Add contact object to results array
-                        ReDim Preserve contacts(i - 1)
+                        ReDim Preserve contacts(If(contacts Is Nothing, 0, contacts.Length))
                         ' Only the name, company and EntryID are kept; the full contact is fetched
                         ' again by EntryID once one has been chosen.
-                        contacts(i - 1) = New ContactResult(c.FullName, c.CompanyName, c.EntryID)
+                        contacts(contacts.Length - 1) = New ContactResult(c.FullName, c.CompanyName, c.EntryID)
                     End If
                 Next
+                ' Results without a contact leave nothing to write, as a search without results.
+                If contacts Is Nothing Then Exit Sub
                 'Show user contacts in dialog
                 If contacts.Length > 1 Then
                     'Display the list of ContactItem objects to the user
@@ -197,6 +199,7 @@ Partial Public NotInheritable Class ThisApplication
     ''' letter into DocStore.
     ''' </summary>
     Private Sub ProcessXMLAttachment()
+        Dim writerSettings As XmlTextWriter = Nothing
         Try
 
             'You have 2 ways of getting the unique entry id for the selected contact, 
@@ -282,13 +285,13 @@ Partial Public NotInheritable Class ThisApplication
             ' The name is the search term, an underscore and today's date as yyyyMMdd, so a term
             ' Contoso gives Contoso_ followed by eight digits. A Nothing encoding makes
             ' XmlTextWriter write UTF-8.
-            Dim writerSettings As New XmlTextWriter(GetDocStorePath(_searchTerm + "_" + DateTime.Today.ToString("yyyyMMdd")), Nothing)
+            writerSettings = New XmlTextWriter(GetDocStorePath(_searchTerm + "_" + DateTime.Today.ToString("yyyyMMdd")), Nothing)
 
             Dim xmlSave As New XmlDocument()
             'Execute the tranform
             xslt.Transform(xmlupdate, Nothing, writerSettings)
             ' Flushing and closing ensures the transformed output reaches the file and the file is
-            ' released.
+            ' released; Finally closes it too when the transform fails.
             writerSettings.Flush()
             writerSettings.Close()
 
@@ -296,6 +299,7 @@ Partial Public NotInheritable Class ThisApplication
             ' Any failure in the pipeline only shows its message; nothing is rethrown to Outlook.
             MessageBox.Show(ex.Message)
         Finally
+            If writerSettings IsNot Nothing Then writerSettings.Close()
         End Try
     End Sub
 
@@ -401,7 +405,7 @@ Partial Public NotInheritable Class ThisApplication
 
     ''' <summary>
     ''' Checks only the direct subfolders of the default Inbox and compares names exactly against
-    ''' SalesOrderPrompt.
+    ''' SalesOrderPrompt; Nothing when there is no such folder.
     ''' </summary>
     Public Function OpenMAPIFolder() As MAPIFolder
         'Find the SalesOrderPrompt folder under the Inbox
@@ -410,10 +414,10 @@ Partial Public NotInheritable Class ThisApplication
 
         For Each top In myNewFolder.Folders
             If top.Name = "SalesOrderPrompt" Then
-                Exit For
+                Return top
             End If
         Next
-        Return top
+        Return Nothing
     End Function
 
     ''' <summary>
@@ -423,7 +427,7 @@ Partial Public NotInheritable Class ThisApplication
         'Enable the menu only when the user is in
         'the SalesOrderPrompt folder
 
-        If _Explorer.CurrentFolder.EntryID = _SOPFolder.EntryID Then
+        If _SOPFolder IsNot Nothing AndAlso _Explorer.CurrentFolder.EntryID = _SOPFolder.EntryID Then
             _topMenu.Enabled = True
 
         Else
@@ -433,16 +437,16 @@ Partial Public NotInheritable Class ThisApplication
     End Sub
 
     ''' <summary>
-    ''' The buttons are enabled only when the SalesOrderPrompt folder is open and exactly one item
-    ''' is selected. Because And evaluates both operands, Selection.Count is read even outside that
-    ''' folder.
+    ''' The buttons are enabled only when the SalesOrderPrompt folder is open and exactly one mail
+    ''' item is selected. Because And evaluates both operands, Selection.Count is read even outside
+    ''' that folder.
     ''' </summary>
     Private Sub _Explorer_SelectionChange() Handles _Explorer.SelectionChange
         'Check if current folder is SalesOrderPrompt and if user 
         'selects one order item.  If so, enable the
         'menu options, otherwise disable them
 
-        If _Explorer.CurrentFolder.EntryID = _SOPFolder.EntryID And _Explorer.Selection.Count = 1 Then
+        If _SOPFolder IsNot Nothing AndAlso _Explorer.CurrentFolder.EntryID = _SOPFolder.EntryID And _Explorer.Selection.Count = 1 AndAlso TypeOf _Explorer.Selection.Item(1) Is MailItem Then
             ' Captures the selected item so the click handler can use it after the selection
             ' changes.
             _mailTarget = _Explorer.Selection.Item(1)
@@ -468,8 +472,8 @@ Partial Public NotInheritable Class ThisApplication
             ActiveExplorer.Session.GetDefaultFolder( _
             Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderContacts)
 
-        ' A COMException from AdvancedSearch ends here without any message; any other error shows
-        ' the term being searched.
+        ' A COMException from AdvancedSearch shows its own message; any other error shows the term
+        ' being searched.
         Try
             'Reuse the query string for Advanced Search
             Dim searchQueryString As String = _
@@ -486,6 +490,7 @@ Partial Public NotInheritable Class ThisApplication
             'query and resulting code to be ran can be verified
             _search = AdvancedSearch(SearchScope, searchQueryString, True, _searchTerm)
         Catch ex As System.Runtime.InteropServices.COMException
+            MessageBox.Show(ex.Message, "Search")
 
         Catch ex As System.Exception
             MessageBox.Show("There was an error looking for a customer:" + _searchTerm, "Search")

@@ -7,8 +7,9 @@ Public Class SalesOrderPromptTests
     Shared ReadOnly Letter As String = Path.Combine(Folder, "SOP/Completed/{0}_" & Date.Today.ToString("yyyyMMdd"))
 
     ' Writes an order for the customer and the contacts (tab-separated lines), runs the host and
-    ' does whatAUserDoes once the button is clicked; gives what the host printed.
-    Private Shared Function RunHost(ByVal customer As String, ByVal contacts As String(), ByVal button As String, Optional ByVal whatAUserDoes As Action = Nothing) As String
+    ' does whatAUserDoes once the button is clicked; gives what the host printed. The mail lies in
+    ' the Inbox folder named ordersFolder.
+    Private Shared Function RunHost(ByVal customer As String, ByVal contacts As String(), ByVal button As String, Optional ByVal whatAUserDoes As Action = Nothing, Optional ByVal ordersFolder As String = "SalesOrderPrompt") As String
         Dim work As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())).FullName
         Directory.CreateDirectory(Path.Combine(work, "SOP"))
         File.Copy(Path.Combine(Folder, "SOP/CurrentUser.xml"), Path.Combine(work, "SOP/CurrentUser.xml"))
@@ -16,7 +17,7 @@ Public Class SalesOrderPromptTests
         Dim order As String = If(customer Is Nothing, "-", Path.Combine(work, "Order.xml"))
         If customer IsNot Nothing Then File.WriteAllText(order, File.ReadAllText(Path.Combine(Folder, "Order.xml")).Replace(">Contoso<", ">" & customer & "<"))
         File.WriteAllLines(Path.Combine(work, "Contacts.txt"), contacts)
-        Dim start As New ProcessStartInfo("mono", String.Format("SalesOrderPromptHost.exe ""{0}"" ""{1}"" ""{2}""", order, Path.Combine(work, "Contacts.txt"), button)) With {
+        Dim start As New ProcessStartInfo("mono", String.Format("SalesOrderPromptHost.exe ""{0}"" ""{1}"" ""{2}"" ""{3}""", order, Path.Combine(work, "Contacts.txt"), button, ordersFolder)) With {
             .WorkingDirectory = Folder, .UseShellExecute = False, .RedirectStandardOutput = True}
         start.EnvironmentVariables("MONO_IOMAP") = "all"
         start.EnvironmentVariables("XDG_DATA_HOME") = work
@@ -69,6 +70,11 @@ Public Class SalesOrderPromptTests
         Assert.Contains("Mail selected: [SOP Add-in] True; Create Basic Letter True; Create Personal Letter True; Create Premiere Letter True", output)
         Assert.Contains("Shut down:" & Environment.NewLine, output)
         Assert.Contains("As one of our premiere customers", ReadLetter("Contoso"))
+        ' An Inbox folder of another name is not the SalesOrderPrompt folder.
+        output = RunHost("Contoso", {"Ann Smith" & vbTab & "Contoso" & vbTab & "" & vbTab & "" & vbTab & "" & vbTab & "" & vbTab & ""}, "Create Basic Letter", ordersFolder:="Orders")
+        Assert.Contains("Orders opened: [SOP Add-in] False" & Disabled, output)
+        Assert.Contains("Mail selected: [SOP Add-in] False" & Disabled, output)
+        Assert.Contains("Shut down:", output)
     End Sub
 
     <Fact>
