@@ -13,13 +13,16 @@ Public Class DeliveryTests
                 New Setting With {.Name = "FileName", .Value = fileName}, New Setting With {.Name = "TimeStamp", .Value = timeStamp}}
     End Function
 
+    ' The extension's configuration that names the host's site.
+    Const HostConfiguration As String = "<SiteUrl>http://127.0.0.1:8081</SiteUrl>"
+
     ' The extension as the report server configures it: the host's site, or the sites given.
-    Private Shared Function Provider(Optional ByVal configuration As String = "<SiteUrl>http://127.0.0.1:8081</SiteUrl>") As SPSLibraryDeliveryProvider
+    Private Shared Function Provider(Optional ByVal configuration As String = HostConfiguration) As SPSLibraryDeliveryProvider
         Provider = New SPSLibraryDeliveryProvider()
         Provider.SetConfiguration(configuration)
     End Function
 
-    Private Shared Function Deliver(ByVal library As String, ByVal timeStamp As String, ByVal report As Byte(), ByRef notification As Notification, Optional ByVal configuration As String = "<SiteUrl>http://127.0.0.1:8081</SiteUrl>") As Boolean
+    Private Shared Function Deliver(ByVal library As String, ByVal timeStamp As String, ByVal report As Byte(), ByRef notification As Notification, Optional ByVal configuration As String = HostConfiguration) As Boolean
         Dim reportFile As String = Path.GetTempFileName()
         File.WriteAllBytes(reportFile, report)
         notification = New Notification With {.UserData = Settings("http://127.0.0.1:8081", library, "Sales", timeStamp), .Report = New Report(reportFile)}
