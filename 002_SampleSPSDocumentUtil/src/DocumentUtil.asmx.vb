@@ -77,8 +77,6 @@ Public Class DocumentUtil
         '
         Dim reader As BinaryReader
         Try
-            Dim spFile As SPFile
-
             Dim spFileContents As Byte() = Nothing
             reader = New BinaryReader(Microsoft.Web.Services2.RequestSoapContext.Current.Attachments(0).Stream)
             '
@@ -92,7 +90,7 @@ Public Class DocumentUtil
 
             Dim spFolder As SPFolder = spWeb.GetFolder(info.Folder)
 
-            spFile = spFolder.Files.Add(info.FileName, spFileContents, True)
+            spFolder.Files.Add(info.FileName, spFileContents, True)
             reader.Close()
 
         Catch ex As Exception
