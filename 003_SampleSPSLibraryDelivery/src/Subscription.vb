@@ -25,11 +25,10 @@ Friend Class SubscriptionData
     Friend Const FILENAMESETTING As String = "FileName"
     Friend Const TIMESTAMPSETTING As String = "TimeStamp"
     ''' <summary>
-    ''' This is not a setting key but the extension GenerateFileName appends to every uploaded
-    ''' file, and the same text is shown as a label after the file name box so users know not to
-    ''' type it.
+    ''' This is the extension GenerateFileName appends to every uploaded file, and the same text
+    ''' is shown as a label after the file name box so users know not to type it.
     ''' </summary>
-    Friend Const FILEEXTENSIONSETTING As String = ".pdf"
+    Friend Const FILEEXTENSION As String = ".pdf"
 
     ' stores the url of the topic
     Public siteUrl As String = String.Empty
@@ -69,9 +68,8 @@ Friend Class SubscriptionData
                 Case SubscriptionData.TIMESTAMPSETTING
                     ' Parsing ignores case, so "dateonly" gives DateOnly, while a name that is
                     ' not a member throws ArgumentException, which Deliver catches and writes
-                    ' to the notification status; the parsed value goes through Integer before
-                    ' it is assigned back to the enum field.
-                    Me.timeStamp = CInt([Enum].Parse(GetType(TimeStampType), setting.Value, True))
+                    ' to the notification status.
+                    Me.timeStamp = [Enum].Parse(GetType(TimeStampType), setting.Value, True)
             End Select
         Next
     End Sub
@@ -99,8 +97,7 @@ Friend Class SubscriptionData
     End Function
 
     ' creates a setting given a name and value
-    Private Function CreateSetting(ByVal name As String, ByVal val As String) As Object
-        ' The return type is Object only because ArrayList.Add takes Object.
+    Private Function CreateSetting(ByVal name As String, ByVal val As String) As Setting
         Dim setting As New Setting()
 
         setting.Name = name
@@ -181,7 +178,7 @@ Public Class SPSLibraryDeliveryUIProvider
     ''' Both values are only stored from the host through the write-only properties below.
     ''' </summary>
     Private m_isPrivilegedUser As Boolean = False
-    Private m_resInformation As IDeliveryReportServerInformation = Nothing
+    Private m_reportServerInfo As IDeliveryReportServerInformation = Nothing
 
     ''' <summary>
     ''' This is the same display name as the delivery provider's LocalizedName.
@@ -224,7 +221,7 @@ Public Class SPSLibraryDeliveryUIProvider
     End Property
     Public WriteOnly Property ReportServerInformation() As Microsoft.ReportingServices.Interfaces.IDeliveryReportServerInformation Implements Microsoft.ReportingServices.Interfaces.ISubscriptionBaseUIUserControl.ReportServerInformation
         Set(ByVal Value As Microsoft.ReportingServices.Interfaces.IDeliveryReportServerInformation)
-            m_resInformation = Value
+            m_reportServerInfo = Value
         End Set
 
     End Property
@@ -413,7 +410,7 @@ Public Class SPSLibraryDeliveryUIProvider
 
         ' The suffix sits in the same cell as the file name box, so a user who types "Sales"
         ' sees that "Sales.pdf" is what gets uploaded.
-        m_fileExtensionLabel.Text = SubscriptionData.FILEEXTENSIONSETTING
+        m_fileExtensionLabel.Text = SubscriptionData.FILEEXTENSION
         m_currentCell.Controls.Add(m_fileExtensionLabel)
 
         'generates the timestamp control
@@ -571,22 +568,19 @@ Public Class SPSLibraryDeliveryProvider
     Friend Const WEBSERVICEREF As String = "/_vti_bin/DocumentUtil.asmx"
 
     'regex for checking url
-    Dim r As New System.Text.RegularExpressions.Regex("http(s)?://([\w-]+\.)+[\w-]+(/[\w- ./?%&=]*)?", System.Text.RegularExpressions.RegexOptions.Compiled)
+    Dim m_urlRegex As New System.Text.RegularExpressions.Regex("http(s)?://([\w-]+\.)+[\w-]+(/[\w- ./?%&=]*)?", System.Text.RegularExpressions.RegexOptions.Compiled)
 
     ''' <summary>
     ''' The method returns False when SaveReport completes and True when an exception was
     ''' caught. In both cases the status text is saved by the Finally block.
     ''' </summary>
     Public Function Deliver(ByVal notification As Notification) As Boolean Implements IDeliveryExtension.Deliver
-        Dim m_userData() As Setting
         Dim myData As SubscriptionData
         Dim hasError As Boolean = False
         ' This status is overwritten by the success or error text before anything is saved,
         ' because Save runs only in Finally.
         notification.Status = "Processing..."
         Try
-            ' Read the UserData specified at subscription time from the notification.
-            m_userData = notification.UserData
             ' Keys missing from the stored user data keep the SubscriptionData defaults, for
             ' example a time stamp of None.
             myData = New SubscriptionData
@@ -595,7 +589,7 @@ Public Class SPSLibraryDeliveryProvider
             ' taking into account all validating expressions.  Checking at Deliver()
             ' time is too late and will not enable the user to fix any incorrect report
             ' parameters.
-            myData.FromSettings(m_userData)
+            myData.FromSettings(notification.UserData)
             'Deliver the report
             SaveReport(notification, myData)
 
@@ -831,7 +825,7 @@ Public Class SPSLibraryDeliveryProvider
 
         ' The pattern has no ^ or $ anchors, so Match succeeds when a matching http or https
         ' URL occurs anywhere inside the value.
-        Return r.Match(value).Success
+        Return m_urlRegex.Match(value).Success
 
     End Function
 
@@ -888,7 +882,7 @@ Public Class SPSLibraryDeliveryProvider
             Case Else
 
         End Select
-        fileName += SubscriptionData.FILEEXTENSIONSETTING
+        fileName += SubscriptionData.FILEEXTENSION
         Return fileName
 
     End Function
