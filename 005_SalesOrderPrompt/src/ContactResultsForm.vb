@@ -25,7 +25,7 @@ Public Class ContactResultsForm
 
     End Sub
 
-    Private Sub Messages_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub ContactResultsForm_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' An empty array shows the "No contacts found" label and adds no rows.
         If _contactResults.Length = 0 Then
             Label1.Visible = True

@@ -199,7 +199,7 @@ Partial Public NotInheritable Class ThisApplication
     ''' letter into DocStore.
     ''' </summary>
     Private Sub ProcessXMLAttachment()
-        Dim writerSettings As XmlTextWriter = Nothing
+        Dim letterWriter As XmlTextWriter = Nothing
         Try
 
             'You have 2 ways of getting the unique entry id for the selected contact, 
@@ -285,21 +285,20 @@ Partial Public NotInheritable Class ThisApplication
             ' The name is the search term, an underscore and today's date as yyyyMMdd, so a term
             ' Contoso gives Contoso_ followed by eight digits. A Nothing encoding makes
             ' XmlTextWriter write UTF-8.
-            writerSettings = New XmlTextWriter(GetDocStorePath(_searchTerm + "_" + DateTime.Today.ToString("yyyyMMdd")), Nothing)
+            letterWriter = New XmlTextWriter(GetDocStorePath(_searchTerm + "_" + DateTime.Today.ToString("yyyyMMdd")), Nothing)
 
-            Dim xmlSave As New XmlDocument()
             'Execute the tranform
-            xslt.Transform(xmlupdate, Nothing, writerSettings)
+            xslt.Transform(xmlupdate, Nothing, letterWriter)
             ' Flushing and closing ensures the transformed output reaches the file and the file is
             ' released; Finally closes it too when the transform fails.
-            writerSettings.Flush()
-            writerSettings.Close()
+            letterWriter.Flush()
+            letterWriter.Close()
 
         Catch ex As System.Exception
             ' Any failure in the pipeline only shows its message; nothing is rethrown to Outlook.
             MessageBox.Show(ex.Message)
         Finally
-            If writerSettings IsNot Nothing Then writerSettings.Close()
+            If letterWriter IsNot Nothing Then letterWriter.Close()
         End Try
     End Sub
 
@@ -409,12 +408,12 @@ Partial Public NotInheritable Class ThisApplication
     ''' </summary>
     Public Function OpenMAPIFolder() As MAPIFolder
         'Find the SalesOrderPrompt folder under the Inbox
-        Dim top As MAPIFolder = Nothing
-        Dim myNewFolder As MAPIFolder = ActiveExplorer.Session.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox)
+        Dim subfolder As MAPIFolder = Nothing
+        Dim inbox As MAPIFolder = ActiveExplorer.Session.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox)
 
-        For Each top In myNewFolder.Folders
-            If top.Name = "SalesOrderPrompt" Then
-                Return top
+        For Each subfolder In inbox.Folders
+            If subfolder.Name = "SalesOrderPrompt" Then
+                Return subfolder
             End If
         Next
         Return Nothing
